@@ -76,7 +76,7 @@ Public Class clsSIG
                 System.Windows.Forms.Application.DoEvents()
                 ' The end check comes after the line is handled. On an empty file ReadLine returns
                 ' Nothing, which addRecord counts as one failed record.
-                If srRecord.BaseStream.Position >= srRecord.BaseStream.Length Then Exit Do
+                If srRecord.EndOfStream Then Exit Do
             Loop
         Catch ex As Exception
 

@@ -46,9 +46,9 @@ Public Class frmImport
 
         If fFiles.Length > 0 Then
             For i = 0 To fFiles.Length - 1
-                ' GetFiles returns full paths; only the lowercased name after the last backslash
-                ' is compared, so matching ignores case.
-                strFile = fFiles(i).Substring(fFiles(i).LastIndexOf("\") + 1).ToLower()
+                ' GetFiles returns full paths; only the lowercased file name is compared, so
+                ' matching ignores case.
+                strFile = Path.GetFileName(fFiles(i)).ToLower()
 
                 If strFile = "drug.txt" Then
                     ' Item index must match the designer order of lstFiles; ImageIndex 1 means
