@@ -241,7 +241,7 @@ Public Class clsDoctor
             ' Build the SQL.
             strSQL = "INSERT INTO [" & TABLE & "] (MDID,LastName,FirstName,AddressLine1,City," & _
                 "State,Zip,Telephone,Telephone2,FaxNumber,DEA,Comments) Values (" & MDID & _
-                "," & FirstName & "," & LastName & "," & Address & "," & City & "," & _
+                "," & LastName & "," & FirstName & "," & Address & "," & City & "," & _
                 State & "," & ZIP & "," & Telephone & "," & Upin & "," & Rank & "," & _
                 Fax & "," & EIN & Taxonomy & ")"
 

@@ -244,7 +244,7 @@ Public Class clsDrug
             strSQL = "INSERT INTO [" & TABLE & "] (DrugID, Name, Dosage,PackageSize," & _
                 "NDC,Schedule,AWP,Cost,GCN,Strength,Generic) Values (" & Drugid & "," & _
                 Name & "," & Dosage & "," & PackageSize & "," & NDC & "," & _
-                Schedule & "," & Cost & "," & AWP & "," & GCN & "," & Strength & "," & Generic & ")"
+                Schedule & "," & AWP & "," & Cost & "," & GCN & "," & Strength & "," & Generic & ")"
 
             ' Execute the command to add the source record.
             With cmdLORRALOR

@@ -278,7 +278,7 @@ Public Class clsInsurance
 
             strSQL = "INSERT INTO [PATINS] " & _
                 "(InsID,PatientID,InsCode,GroupNumber,PersonNumber) " & _
-                "Values (" & strInsID & "," & strCarCd & "," & strGRUP & "," & strPersNumb & "," & strSecondDOFB & ")"
+                "Values (" & strInsID & "," & strPatientID & "," & strGRUP & "," & strPersNumb & "," & strSecondDOFB & ")"
             With cmdLORRALOR
                 .Connection = clsGlobals.connectSQL
                 .CommandType = CommandType.Text
