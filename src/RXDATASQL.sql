@@ -1,0 +1,126 @@
+-- RXDATASQL: the tables that the importers write and read.
+CREATE TABLE [DRUG] (
+    DrugID int IDENTITY(1,1) NOT NULL,
+    Name varchar(19) NULL,
+    Strength varchar(9) NULL,
+    Dosage varchar(3) NULL,
+    PackageSize int NULL,
+    NDC varchar(11) NULL,
+    GCN varchar(9) NULL,
+    Schedule varchar(1) NULL,
+    AWP decimal(7,2) NULL,
+    Cost decimal(7,2) NULL,
+    Generic bit NULL
+);
+
+CREATE TABLE [PHYSIC] (
+    MDID int IDENTITY(1,1) NOT NULL,
+    LastName varchar(25) NULL,
+    FirstName varchar(25) NULL,
+    AddressLine1 varchar(25) NULL,
+    City varchar(16) NULL,
+    State varchar(2) NULL,
+    Zip varchar(10) NULL,
+    Telephone varchar(14) NULL,
+    Telephone2 varchar(14) NULL,
+    FaxNumber varchar(24) NULL,
+    DEA varchar(9) NULL,
+    Comments varchar(161) NULL
+);
+
+CREATE TABLE [PATIENT] (
+    PatientID int IDENTITY(1,1) NOT NULL,
+    LastName varchar(25) NULL,
+    FirstName varchar(25) NULL,
+    AddressLine1 varchar(25) NULL,
+    AddressLine2 varchar(25) NULL,
+    City varchar(16) NULL,
+    State varchar(2) NULL,
+    ZipCode varchar(10) NULL,
+    Telephone varchar(14) NULL,
+    Gender varchar(1) NULL,
+    Birthdate datetime NULL,
+    AllergiesLarge varchar(29) NULL,
+    Location varchar(2) NULL,
+    EasyOpen bit NULL,
+    Deleted bit NULL,
+    PatInsID int NULL
+);
+
+CREATE TABLE [PATINS] (
+    PatInsID int IDENTITY(1,1) NOT NULL,
+    InsID int NULL,
+    PatientID int NULL,
+    InsCode varchar(3) NULL,
+    GroupNumber varchar(11) NULL,
+    PersonNumber varchar(3) NULL
+);
+
+CREATE TABLE [INSURANCE] (
+    InsID int IDENTITY(1,1) NOT NULL,
+    InsCode varchar(3) NULL,
+    NAME varchar(50) NULL,
+    Address varchar(50) NULL,
+    City varchar(30) NULL,
+    State varchar(2) NULL,
+    Zip varchar(10) NULL,
+    Phone varchar(14) NULL,
+    Fax varchar(14) NULL,
+    Notes varchar(100) NULL,
+    Contact varchar(50) NULL,
+    Fee decimal(7,2) NULL,
+    FeePS varchar(2) NULL,
+    Copay decimal(7,2) NULL,
+    CopayPS bit NULL,
+    GenericFee decimal(7,2) NULL,
+    GenericCopay decimal(7,2) NULL,
+    GenCopayPS bit NULL,
+    DaysSupply int NULL,
+    Basis varchar(2) NULL,
+    Form varchar(2) NULL,
+    ID varchar(15) NULL,
+    Invoice varchar(15) NULL,
+    UandC bit NULL,
+    PatCopay decimal(7,2) NULL,
+    DoctorID varchar(3) NULL,
+    OnLineLimit int NULL,
+    OnLinePhone varchar(14) NULL,
+    Device varchar(10) NULL,
+    ModemSpeed varchar(10) NULL,
+    DB varchar(1) NULL,
+    SB varchar(1) NULL,
+    Parity varchar(1) NULL,
+    BIN varchar(6) NULL,
+    ProcNumb varchar(10) NULL,
+    BrandPT int NULL,
+    GenericPT int NULL,
+    OnLine bit NULL,
+    Internet bit NULL,
+    ClaimFields varchar(50) NULL,
+    VendorID varchar(15) NULL
+);
+
+CREATE TABLE [RXINFO] (
+    Number int NULL,
+    RefillNumber varchar(2) NULL,
+    Date datetime NULL,
+    OriginalDate datetime NULL,
+    QTY decimal(11,3) NULL,
+    MetricQty decimal(11,3) NULL,
+    Price decimal(7,2) NULL,
+    Copay decimal(7,2) NULL,
+    QtyRemain decimal(11,3) NULL,
+    DS int NULL,
+    Patient varchar(51) NULL,
+    PatientID int NULL,
+    Doctor varchar(51) NULL,
+    MDID int NULL,
+    PatInsID int NULL,
+    SIG varchar(255) NULL,
+    Drug varchar(33) NULL,
+    DNDC varchar(11) NULL,
+    DrugID int NULL,
+    Refills int NULL,
+    Cost decimal(7,2) NULL,
+    AWP decimal(7,2) NULL
+);
