@@ -36,10 +36,10 @@ Public Class TdsSession
                     Case &H10 : Send(Login())
                     Case &H1 : Send(Batch(abMessage))
                     Case &H3 : Send(Rpc(abMessage))
-                    Case &H6 : Send(Done(&HFD, &H20, 0))
                 End Select
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' A request it cannot read ends this connection only.
         Finally
             If m_cn IsNot Nothing Then m_cn.Dispose()
             m_client.Dispose()
