@@ -110,21 +110,20 @@ Public Class TdsSession
     Private Function Login() As Byte()
         Dim ms As New MemoryStream
         Dim bw As New BinaryWriter(ms)
-        Dim abDatabase As Byte() = Token(Sub(w)
-                                              w.Write(CByte(1))
-                                              BVarChar(w, "RXDATASQL")
-                                              BVarChar(w, "master")
-                                          End Sub)
-        bw.Write(CByte(&HE3)) : bw.Write(CUShort(abDatabase.Length)) : bw.Write(abDatabase)
-        bw.Write(CByte(&HE3)) : bw.Write(CUShort(8))
-        bw.Write(CByte(7)) : bw.Write(CByte(5)) : bw.Write(s_abCollation) : bw.Write(CByte(0))
-        Dim abAck As Byte() = Token(Sub(w)
-                                         w.Write(CByte(1))
-                                         w.Write(New Byte() {&H74, 0, 0, &H4})
-                                         BVarChar(w, "SQL Server stand-in")
-                                         w.Write(New Byte() {15, 0, 7, 208})
-                                     End Sub)
-        bw.Write(CByte(&HAD)) : bw.Write(CUShort(abAck.Length)) : bw.Write(abAck)
+        bw.Write(Token(&HE3, Sub(w)
+                                 w.Write(CByte(1))
+                                 BVarChar(w, "RXDATASQL")
+                                 BVarChar(w, "master")
+                             End Sub))
+        bw.Write(Token(&HE3, Sub(w)
+                                 w.Write(CByte(7)) : w.Write(CByte(5)) : w.Write(s_abCollation) : w.Write(CByte(0))
+                             End Sub))
+        bw.Write(Token(&HAD, Sub(w)
+                                 w.Write(CByte(1))
+                                 w.Write(New Byte() {&H74, 0, 0, &H4})
+                                 BVarChar(w, "SQL Server stand-in")
+                                 w.Write(New Byte() {15, 0, 7, 208})
+                             End Sub))
         bw.Write(Done(&HFD, 0, 0))
         Return ms.ToArray()
     End Function
@@ -141,7 +140,8 @@ Public Class TdsSession
         br.ReadBytes(br.ReadInt32() - 4)
         If br.ReadUInt16() = &HFFFF Then br.ReadUInt16() Else Throw New NotSupportedException("named procedure")
         br.ReadUInt16()
-        Dim lstValues As New List(Of Object)
+        Dim nIndex As Integer = 0
+        Dim strStatement As String = Nothing
         Dim dicParameters As New Dictionary(Of String, Object)
         While br.BaseStream.Position < br.BaseStream.Length
             Dim strName As String = Encoding.Unicode.GetString(br.ReadBytes(br.ReadByte() * 2))
@@ -151,10 +151,11 @@ Public Class TdsSession
             br.ReadBytes(5)
             Dim nLength As Integer = br.ReadUInt16()
             Dim objValue As Object = If(nLength = &HFFFF, DBNull.Value, CObj(Encoding.Unicode.GetString(br.ReadBytes(nLength))))
-            If lstValues.Count >= 2 Then dicParameters(strName) = objValue
-            lstValues.Add(objValue)
+            If nIndex = 0 Then strStatement = CStr(objValue)
+            If nIndex >= 2 Then dicParameters(strName) = objValue
+            nIndex += 1
         End While
-        Dim abReply As Byte() = Execute(CStr(lstValues(0)), dicParameters, &HFF)
+        Dim abReply As Byte() = Execute(strStatement, dicParameters, &HFF)
         Dim ms As New MemoryStream
         ms.Write(abReply, 0, abReply.Length)
         ms.Write({&H79, 0, 0, 0, 0}, 0, 5)
@@ -207,13 +208,12 @@ Public Class TdsSession
             End Using
         Catch ex As Exception
             ms.SetLength(0)
-            Dim abError As Byte() = Token(Sub(w)
-                                               w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16))
-                                               Dim abText As Byte() = Encoding.Unicode.GetBytes(ex.Message)
-                                               w.Write(CUShort(abText.Length \ 2)) : w.Write(abText)
-                                               BVarChar(w, "(local)") : BVarChar(w, "") : w.Write(1)
-                                           End Sub)
-            bw.Write(CByte(&HAA)) : bw.Write(CUShort(abError.Length)) : bw.Write(abError)
+            bw.Write(Token(&HAA, Sub(w)
+                                     w.Write(50000) : w.Write(CByte(1)) : w.Write(CByte(16))
+                                     Dim abText As Byte() = Encoding.Unicode.GetBytes(ex.Message)
+                                     w.Write(CUShort(abText.Length \ 2)) : w.Write(abText)
+                                     BVarChar(w, "(local)") : BVarChar(w, "") : w.Write(1)
+                                 End Sub))
             bw.Write(Done(nDone, DONE_ERROR, 0))
         End Try
         bw.Flush()
@@ -227,11 +227,15 @@ Public Class TdsSession
         Return ms.ToArray()
     End Function
 
-    Private Shared Function Token(ByVal write As Action(Of BinaryWriter)) As Byte()
+    ''' <summary>A token of variable length: its type, the length of its data, the data.</summary>
+    Private Shared Function Token(ByVal nType As Byte, ByVal write As Action(Of BinaryWriter)) As Byte()
         Dim ms As New MemoryStream
         Dim bw As New BinaryWriter(ms)
         write(bw)
         bw.Flush()
+        Dim abData As Byte() = ms.ToArray()
+        ms.SetLength(0)
+        bw.Write(nType) : bw.Write(CUShort(abData.Length)) : bw.Write(abData)
         Return ms.ToArray()
     End Function
 
