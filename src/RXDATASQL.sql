@@ -43,7 +43,7 @@ CREATE TABLE [PATIENT] (
     AllergiesLarge varchar(29) NULL,
     Location varchar(2) NULL,
     EasyOpen bit NULL,
-    Deleted bit NULL,
+    Deleted varchar(1) NULL,
     PatInsID int NULL
 );
 

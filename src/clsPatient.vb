@@ -219,7 +219,7 @@ Public Class clsPatient
             strSQL = "INSERT INTO [PATIENT] " & _
             "(PatientID,LastName,FirstName,AddressLine1,AddressLine2,City,State,ZipCode,Telephone,Gender,Birthdate,AllergiesLarge,Location,EasyOpen,Deleted,PatInsID) " & _
             "Values (" & strPatientID & "," & strLastName & "," & strFirstName & "," & strAddress1 & "," & strAddress2 & "," & strCity & "," & strState & "," & _
-            strZipCode & "," & strTelephone & "," & strGender & "," & strBirthdate & "," & strAllergiesLarge & "," & strSalutation & "," & strNeedsLook & "," & strEasyOpen & "," & strPatInsID & ")"
+            strZipCode & "," & strTelephone & "," & strGender & "," & strBirthdate & "," & strAllergiesLarge & "," & strLocation & "," & strEasyOpen & "," & strDeleted & "," & strPatInsID & ")"
 
             With cmdLORRALOR
                 .Connection = clsGlobals.connectSQL

@@ -109,13 +109,6 @@ Public Class frmImport
             lstResults.Items(1).SubItems(2).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Failed").Value 'Get records not imported
             root.AppendChild(xmlResults.ImportNode(branch, True)) 'Import doctor node, get errors
 
-            'Import Patient File
-            clsPatient = New clsPatient()
-            branch = clsPatient.importRecords()
-            lstResults.Items(2).SubItems(1).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Added").Value 'Get records imported
-            lstResults.Items(2).SubItems(2).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Failed").Value 'Get records not imported
-            root.AppendChild(xmlResults.ImportNode(branch, True)) 'Import patients node, get errors
-
             'Import Insurance File
 
             clsInsurance = New clsInsurance()
@@ -123,6 +116,13 @@ Public Class frmImport
             lstResults.Items(3).SubItems(1).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Added").Value 'Get records imported
             lstResults.Items(3).SubItems(2).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Failed").Value 'Get records not imported
             root.AppendChild(xmlResults.ImportNode(branch, True)) 'Import insurance node, get errors
+
+            'Import Patient File
+            clsPatient = New clsPatient()
+            branch = clsPatient.importRecords()
+            lstResults.Items(2).SubItems(1).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Added").Value 'Get records imported
+            lstResults.Items(2).SubItems(2).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Failed").Value 'Get records not imported
+            root.AppendChild(xmlResults.ImportNode(branch, True)) 'Import patients node, get errors
 
             'Import SIG File
             clsSIG = New clsSIG()
