@@ -200,15 +200,12 @@ Public Class clsRX
                     ' The filter reads like "sigPK = 40". The name "SIGS" finds the "SIGs" table
                     ' through the case-insensitive fallback of the table collection.
                     drSigs = Me.dsSigs.Tables("SIGS").Select(strSQL)
-                    ' Only a single match supplies text. No match or several matches give "''".
+                    ' Only a single match supplies text. No match or several matches add nothing.
                     If drSigs.Length = 1 Then
                         drSig = drSigs(0)
-                        ' Each nonzero slot overwrites strSig, so the row keeps the result of the
-                        ' last nonzero slot. For example, slots 12, 0, 40 give the text of SIG 40
-                        ' followed by CR LF.
-                        strSig = drSig("sigText") + vbCrLf
-                    Else
-                        strSig = "''"
+                        ' Each slot's text is a line of its own, in slot order. For example, slots
+                        ' 12, 0, 40 give the text of SIG 12, CR LF, the text of SIG 40, CR LF.
+                        strSig = strSig & drSig("sigText") + vbCrLf
                     End If
                 End If
             Next
@@ -220,7 +217,7 @@ Public Class clsRX
             drRX("rxQTYLeft") = strQTYLeft
             drRX("rxDoctor") = intDoctor
             drRX("rxDrug") = nDrug
-            drRX("rxSig") = StringtoSQL(strSig)
+            drRX("rxSig") = strSig
             drRX("rxPS") = strPS
             ' An exception from parsing, lookup or Rows.Add fails only this line, not the import.
             tblRXs.Rows.Add(drRX)
