@@ -40,6 +40,8 @@ Public Class FormTests
         xmlResults.Load(Path.Combine(Application.StartupPath, "Results.xml"))
         Assert.Equal("1", Count(xmlResults.SelectSingleNode("ImportResults/DRUGImport"), "Failed"))
         Assert.Equal("1", Count(xmlResults.SelectSingleNode("ImportResults/RXINFOImport"), "Added"))
+        Dim strPatInsID As String = CStr(Query("SELECT PatInsID FROM [PATINS] WHERE PatientID = @p0", "5").Rows(0)(0))
+        Assert.Equal(strPatInsID, Query("SELECT PatInsID FROM [PATIENT] WHERE PatientID = @p0", "5").Rows(0)(0))
     End Sub
 
 End Class

@@ -24,8 +24,8 @@ Public Class ImportTests
     Public Sub PatientImportAddsRow()
         WriteInput("Patient.txt", PatientLine(5))
         Assert.Equal("1", Count(New clsPatient().importRecords(), "Added"))
-        Dim row As DataRow = Query("SELECT LastName, FirstName, ZipCode, Birthdate, AllergiesLarge FROM [PATIENT] WHERE PatientID = @p0", "5").Rows(0)
-        Assert.Equal({"DOE", "JANE", "62702-0000", "1980-1-15", "PEN,,,,"}, row.ItemArray)
+        Dim row As DataRow = Query("SELECT LastName, FirstName, ZipCode, Birthdate, AllergiesLarge, Location, EasyOpen, Deleted FROM [PATIENT] WHERE PatientID = @p0", "5").Rows(0)
+        Assert.Equal({"DOE", "JANE", "62702-0000", "1980-1-15", "PEN,,,,", "01", "1", "N"}, row.ItemArray)
     End Sub
 
     <Fact>
@@ -51,17 +51,18 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub RXImportFindsSigText()
-        WriteInput("SIG.txt", SigLine(40, "APPLY"))
-        WriteInput("RX.txt", RxLine(500001, 5, 3, 7, 40), RxLine(500002, 5, 3, 7, 0))
+    Public Sub RXImportJoinsSigTexts()
+        WriteInput("SIG.txt", SigLine(12, "TAKE ONE"), SigLine(40, "APPLY"))
+        WriteInput("RX.txt", RxLine(500001, 5, 3, 7, 12, 40), RxLine(500002, 5, 3, 7, 99))
         Dim sig As New clsSIG
         sig.importRecords()
         Dim rx As New clsRX
         rx.SIGs = sig.SIGs
         Assert.Equal("2", Count(rx.importRecords(), "Added"))
         Dim row As DataRow = rx.RXs.Tables("RXs").Select("rxNumber = 500001")(0)
-        Assert.Equal("'APPLY" & vbCrLf & "'", row("rxSig"))
+        Assert.Equal("TAKE ONE" & vbCrLf & "APPLY" & vbCrLf, row("rxSig"))
         Assert.Equal(30.0, row("rxQTYLeft"))
+        Assert.Equal("", rx.RXs.Tables("RXs").Select("rxNumber = 500002")(0)("rxSig"))
     End Sub
 
     <Fact>
@@ -89,8 +90,8 @@ Public Class ImportTests
         Assert.Equal("1", Count(xmlNode, "Failed"))
 
         Dim strPatInsID As String = CStr(Query("SELECT PatInsID FROM [PATINS] WHERE PatientID = @p0", "5").Rows(0)(0))
-        Dim row As DataRow = Query("SELECT Patient, Doctor, Drug, DNDC, PatInsID, QtyRemain, Refills FROM [RXINFO] WHERE Number = @p0", "500001").Rows(0)
-        Assert.Equal({"JANE DOE", "JOHN SMITH", "AMOXICILLIN 500MG CAP", "12345678901", strPatInsID, "30", "3"}, row.ItemArray)
+        Dim row As DataRow = Query("SELECT Patient, Doctor, Drug, DNDC, PatInsID, SIG, QtyRemain, Refills FROM [RXINFO] WHERE Number = @p0", "500001").Rows(0)
+        Assert.Equal({"JANE DOE", "JOHN SMITH", "AMOXICILLIN 500MG CAP", "12345678901", strPatInsID, "APPLY" & vbCrLf, "30", "3"}, row.ItemArray)
     End Sub
 
 End Class

@@ -78,11 +78,11 @@ Public MustInherit Class InputFiles
         Return L(strText, 126) & N(nKey, 7) & L("1C", 8) & "00001" & "00030"
     End Function
 
-    ''' <summary>72 characters: 30 left, last refill 3, one SIG key.</summary>
+    ''' <summary>72 characters: 30 left, last refill 3, SIG keys in the first two slots.</summary>
     Protected Shared Function RxLine(ByVal nNumber As Integer, ByVal nPatientID As Integer, ByVal nMDID As Integer,
-                                     ByVal nDrugID As Integer, ByVal nSigKey As Integer) As String
+                                     ByVal nDrugID As Integer, ByVal nSigKey As Integer, Optional ByVal nSigKey2 As Integer = 0) As String
         Return N(nPatientID, 5) & N(nNumber, 6) & "03" & "00000030000" & N(nMDID, 5) & N(nDrugID, 5) & N(nSigKey, 7) &
-            New String("0"c, 28) & "PS1"
+            N(nSigKey2, 7) & New String("0"c, 21) & "PS1"
     End Function
 
     ''' <summary>119 characters: quantity 10, price 10.00.</summary>
