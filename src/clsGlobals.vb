@@ -223,15 +223,15 @@ Public Class clsGlobals
     End Function
 
     ''' <summary>
-    ''' The single shared connection is created on first use and opened only when Closed. Open
-    ''' failures are swallowed, so callers get the connection back in whatever state it is in.
+    ''' The single shared connection is created on first use, from the connection string RXDATASQL
+    ''' in the program's config file, and opened only when Closed. Open failures are swallowed, so
+    ''' callers get the connection back in whatever state it is in.
     ''' </summary>
     Public Shared Function connectSQL() As SqlConnection
         ' This function will ensure a good connection to the SQL server and return it to the caller.
         Try
             If cnLORRALOR Is Nothing Then
-                cnLORRALOR = New SqlClient.SqlConnection("server=(local)" & _
-                ";uid=sa;pwd=<password>;database=RXDATASQL")
+                cnLORRALOR = New SqlClient.SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("RXDATASQL").ConnectionString)
             End If
             If cnLORRALOR.State = ConnectionState.Closed Then cnLORRALOR.Open()
         Catch excError As Exception
