@@ -85,8 +85,8 @@ Public Class frmImport
         Dim root As XmlNode
         Dim branch As XmlNode
 
-        ' Any exception ends the import at that file and the later files are skipped, yet the
-        ' results tab and cleanUp still run, so partial results are saved.
+        ' Any exception ends the import at that file, the later files are skipped and the error is
+        ' shown, yet the results tab and cleanUp still run, so partial results are saved.
         Try
             formatResults() 'Create root node of results doc
             root = xmlResults.SelectSingleNode("ImportResults") 'Get reference to result root node
@@ -151,7 +151,7 @@ Public Class frmImport
             lstResults.Items(6).SubItems(2).Text = branch.SelectSingleNode("Results").Attributes.GetNamedItem("Failed").Value 'Get records not imported
             root.AppendChild(xmlResults.ImportNode(branch, True)) 'Import Refill node, get errors
         Catch exErr As Exception
-
+            MsgBox("Import stopped: " & exErr.Message)
         End Try
 
         tabImport.SelectedTab = tabImport.TabPages.Item(1) 'Bring up result tab
