@@ -50,8 +50,8 @@ Public Class clsDoctor
             ' Ignore the error.  A failure will be reported via the function call.
         End Try
 
-        ' Destroy the stream and command object.
-        srRecord = Nothing : cmdLORRALOR = Nothing
+        ' Destroy the stream, and start a new command object for later calls.
+        srRecord = Nothing : cmdLORRALOR = New SqlCommand
 
         ' Format the results.
         Return formatResults()

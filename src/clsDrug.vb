@@ -52,8 +52,8 @@ Public Class clsDrug
             ' Ignore the error.  A failure will be reported via the function call.
         End Try
 
-        ' Destroy the stream and command object.
-        cmdLORRALOR = Nothing : srRecord = Nothing
+        ' Start a new command object for later calls, and destroy the stream.
+        cmdLORRALOR = New SqlCommand : srRecord = Nothing
 
         ' Format the results.
         Return formatResults()

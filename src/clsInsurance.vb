@@ -25,7 +25,7 @@ Public Class clsInsurance
         Catch ex As Exception
         End Try
         srRecord = Nothing
-        cmdLORRALOR = Nothing
+        cmdLORRALOR = New SqlCommand
         Return formatResults()
     End Function
 

@@ -27,7 +27,7 @@ Public Class clsPatient
         Catch ex As Exception
         End Try
         srRecord = Nothing
-        cmdLORRALOR = Nothing
+        cmdLORRALOR = New SqlCommand
         Return formatResults()
     End Function
 

@@ -57,7 +57,7 @@ Public Class clsRefills
 		
 		'CLEAN UP
 		srRecord = Nothing
-		cmdLORRALOR = Nothing
+		cmdLORRALOR = New SqlCommand
 		
 		'RETURN XML NODE OF RESULTS
 		importRecords = formatResults()

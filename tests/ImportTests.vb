@@ -23,21 +23,24 @@ Public Class ImportTests
     <Fact>
     Public Sub PatientImportAddsRow()
         WriteInput("Patient.txt", PatientLine(5))
-        Assert.Equal("1", Count(New clsPatient().importRecords(), "Added"))
+        Dim patient As New clsPatient
+        Assert.Equal("1", Count(patient.importRecords(), "Added"))
         Dim row As DataRow = Query("SELECT LastName, FirstName, ZipCode, Birthdate, AllergiesLarge, Location, EasyOpen, Deleted FROM [PATIENT] WHERE PatientID = @p0", "5").Rows(0)
         Assert.Equal({"DOE", "JANE", "62702-0000", "1980-1-15", "PEN,,,,", "01", "1", "N"}, row.ItemArray)
+        Assert.Equal("'JANE DOE'", patient.getPatientName(5))
     End Sub
 
     <Fact>
     Public Sub InsuranceImportAddsPlansAndFailsUnknownGroup()
         WriteInput("PATEXT.txt", PatextLine(5, "CRK"), PatextLine(6, "XX"))
-        Dim xmlNode As Xml.XmlNode = New clsInsurance().importRecords()
+        Dim insurance As New clsInsurance
+        Dim xmlNode As Xml.XmlNode = insurance.importRecords()
         Assert.Equal("1", Count(xmlNode, "Added"))
         Assert.Equal("1", Count(xmlNode, "Failed"))
         Dim tbl As DataTable = Query("SELECT InsCode FROM [INSURANCE] ORDER BY InsID")
         Assert.Equal({"SW", "PCS", "PAD", "CRK", "ARG"}, tbl.Rows.Cast(Of DataRow)().Select(Function(r) r(0)))
-        Dim row As DataRow = Query("SELECT InsID, InsCode, GroupNumber FROM [PATINS] WHERE PatientID = @p0", "5").Rows(0)
-        Assert.Equal({"4", "CRK", "PERS1"}, row.ItemArray)
+        Dim row As DataRow = Query("SELECT InsID, InsCode, GroupNumber, PatInsID FROM [PATINS] WHERE PatientID = @p0", "5").Rows(0)
+        Assert.Equal({"4", "CRK", "PERS1", insurance.getPatINS(5)}, row.ItemArray)
     End Sub
 
     <Fact>
