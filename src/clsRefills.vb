@@ -299,7 +299,7 @@ Public Class clsRefills
 					   strQty & "," & _
 					   strQty & "," & _
 					   cPrice & "," & _
-					   nPrice & "," & _
+					   cCopay & "," & _
 					   "@QtyRemain," & _
 					   nFillNumber & "," & _
 					   strPatientName & "," & _
@@ -313,7 +313,7 @@ Public Class clsRefills
 					   "@DrugID," & _
 					   strRefills & "," & _
 					   nCost & "," & _
-					   cCost & _
+					   cAwp & _
 					   ")"
 			
 			'ADD THE RECORD

@@ -93,8 +93,8 @@ Public Class ImportTests
         Assert.Equal("1", Count(xmlNode, "Failed"))
 
         Dim strPatInsID As String = CStr(Query("SELECT PatInsID FROM [PATINS] WHERE PatientID = @p0", "5").Rows(0)(0))
-        Dim row As DataRow = Query("SELECT Patient, Doctor, Drug, DNDC, PatInsID, SIG, QtyRemain, Refills FROM [RXINFO] WHERE Number = @p0", "500001").Rows(0)
-        Assert.Equal({"JANE DOE", "JOHN SMITH", "AMOXICILLIN 500MG CAP", "12345678901", strPatInsID, "APPLY" & vbCrLf, "30", "3"}, row.ItemArray)
+        Dim row As DataRow = Query("SELECT Patient, Doctor, Drug, DNDC, PatInsID, SIG, QtyRemain, Refills, Copay, AWP FROM [RXINFO] WHERE Number = @p0", "500001").Rows(0)
+        Assert.Equal({"JANE DOE", "JOHN SMITH", "AMOXICILLIN 500MG CAP", "12345678901", strPatInsID, "APPLY" & vbCrLf, "30", "3", "5", "12"}, row.ItemArray)
     End Sub
 
 End Class

@@ -85,7 +85,7 @@ Public MustInherit Class InputFiles
             N(nSigKey2, 7) & New String("0"c, 21) & "PS1"
     End Function
 
-    ''' <summary>119 characters: quantity 10, price 10.00.</summary>
+    ''' <summary>119 characters: quantity 10, copay 5.00, price 10.00, AWP 12.00.</summary>
     Protected Shared Function RefillLine(ByVal nRXNumber As Integer, ByVal nPatientID As Integer) As String
         Return N(nPatientID, 5) & "20201231" & N(nRXNumber, 6) & "01" & "002" & "00000010000" & "201231" & "1230" &
             N(3, 6) & "00500" & "00100" & "0001000" & "0000900" & "0000800" & "0001100" & "0001200" & "007" & "BD" &
