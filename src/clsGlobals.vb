@@ -169,7 +169,7 @@ Public Class clsGlobals
 
     ''' <summary>
     ''' After quotes and dashes are removed, "12345" gives '12345-0000' and "123456789" gives
-    ''' '12345-6789'.
+    ''' '12345-6789'. Blank input or any other length gives '00000-0000'.
     ''' </summary>
     Public Shared Function StringtoZip(ByVal Value As String) As String
         Dim strZip As String = Replace(Replace(Trim(Value), "'", ""), "-", "")
@@ -180,6 +180,8 @@ Public Class clsGlobals
                 Return "'" & strZip.Substring(0, 5) & "-0000'"
             ElseIf strZip.Length = 9 Then
                 Return "'" & strZip.Substring(0, 5) & "-" & strZip.Substring(5, 4) & "'"
+            Else
+                Return "'00000-0000'"
             End If
         Catch excError As Exception
             Return "'00000-0000'"

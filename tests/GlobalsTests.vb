@@ -41,6 +41,7 @@ Public Class GlobalsTests
         Assert.Equal("'12345-0000'", clsGlobals.StringtoZip("12345    "))
         Assert.Equal("'12345-6789'", clsGlobals.StringtoZip("12345-6789"))
         Assert.Equal("'00000-0000'", clsGlobals.StringtoZip(""))
+        Assert.Equal("'00000-0000'", clsGlobals.StringtoZip("62702-12"))
     End Sub
 
     <Fact>
