@@ -42,6 +42,7 @@ Public Class clsDoctor
 
                 ' Add the records.
                 Call doImport()
+                Call srRecord.Close()
 
                 ' Set the identity properties OFF.
                 Call identityInsert(False)

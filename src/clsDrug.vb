@@ -44,6 +44,7 @@ Public Class clsDrug
 
                 ' Add the records.
                 Call doImport()
+                Call srRecord.Close()
 
                 ' Set the identity properties OFF.
                 Call identityInsert(False)

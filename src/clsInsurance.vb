@@ -21,6 +21,7 @@ Public Class clsInsurance
                 emptyRecords()
                 insertINSPlans()
                 doImport()
+                srRecord.Close()
             End If
         Catch ex As Exception
         End Try

@@ -22,6 +22,7 @@ Public Class clsPatient
                 emptyRecords()
                 identityInsert(True)
                 doImport()
+                srRecord.Close()
                 identityInsert(False)
             End If
         Catch ex As Exception

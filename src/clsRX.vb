@@ -32,6 +32,7 @@ Public Class clsRX
             If openFile() Then
                 emptyRecords()
                 doImport()
+                srRecord.Close()
             End If
         Catch ex As Exception
 

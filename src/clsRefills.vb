@@ -48,6 +48,7 @@ Public Class clsRefills
 				
 				'THEN ADD NEW RECORDS
 				doImport()
+				srRecord.Close()
 				
 			End If
 			

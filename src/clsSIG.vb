@@ -30,6 +30,7 @@ Public Class clsSIG
                 ' This must run before doImport because it creates the table that addRecord fills.
                 emptyRecords()
                 doImport()
+                srRecord.Close()
             End If
         Catch ex As Exception
 
