@@ -41,6 +41,10 @@ Public Class frmImport
 
         fOK = True
 
+        ' Every item starts on the missing image, so a file removed since the last check fails it.
+        For Each lstItem In lstFiles.Items
+            lstItem.ImageIndex = 0
+        Next
 
         fFiles = Directory.GetFiles(Application.StartupPath & "\")
 
