@@ -32,6 +32,7 @@ Public Class clsDoctor
     ''' left as it is and the result shows zero added and zero failed.
     ''' </summary>
     Public Function importRecords() As Xml.XmlNode
+        nAdded = 0 : nFailed = 0
         Try
             If openFile() = True Then
                 ' Empty the table.

@@ -34,6 +34,7 @@ Public Class clsDrug
     ''' zero.
     ''' </summary>
     Public Function importRecords() As Xml.XmlNode
+        nAdded = 0 : nFailed = 0
         Try
             If openFile() = True Then
                 ' Empty the table.

@@ -16,6 +16,7 @@ Public Class clsInsurance
     Private m_strFile As String = Application.StartupPath & "\PATEXT.txt"
 
     Public Function importRecords() As XmlNode
+        nAdded = 0 : nFailed = 0
         Try
             If openFile() Then
                 emptyRecords()

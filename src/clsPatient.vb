@@ -17,6 +17,7 @@ Public Class clsPatient
     Private m_strFile As String = Application.StartupPath & "\Patient.txt"
 
     Public Function importRecords() As XmlNode
+        nAdded = 0 : nFailed = 0
         Try
             If openFile() Then
                 emptyRecords()

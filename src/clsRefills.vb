@@ -38,6 +38,7 @@ Public Class clsRefills
 	Private m_strFile As String = Application.StartupPath & "\REFILL.txt"
 	
 	Public Function importRecords() As System.Xml.XmlNode
+		nAdded = 0 : nFailed = 0
 		Try
 			
 			'ONLY CONTINUE IF THE FILE IS OPEN
