@@ -23,6 +23,7 @@ Public Class clsSIG
     'This method imports records from the text file into the data set
     '--------------------------------------------------------------------------
     Public Function importRecords() As Xml.XmlNode
+        nAdded = 0 : nFailed = 0
         Try
             ' If the file cannot be opened, no data set is built and the summary reports zero
             ' added and zero failed.
