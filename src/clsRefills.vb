@@ -25,7 +25,7 @@ Public Class clsRefills
 	'DATA TABLE
 	Private Const TABLE As String = "RXINFO"
 	
-	'ACCESS .MDB DATA SET
+	'RX DATA SET, BUILT BY clsRX FROM RX.txt
     Private dsRXs As dsRXs
 	
 	Public WriteOnly Property RXs() As DataSet
@@ -181,8 +181,8 @@ Public Class clsRefills
     Private Function addRecord(ByVal LineRecord As String) As Boolean
 		'PARSES LINE AND CREATES INSERT QUERY
 		Dim nRows As Integer
-		Dim drX As DataRow
-		Dim drXs() As DataRow
+		Dim drRX As DataRow
+		Dim drRXs() As DataRow
 		Dim strQuery As String
 		Try
 			'PARSE THE LINE RECORD AND FORMAT FOR SQL INSERTION
@@ -221,26 +221,26 @@ Public Class clsRefills
 			Dim strDoctorName As String
 			Dim nDrug As String = ""
 			Dim strDrugName As String = ""
-			Dim sQFD As String = ""
+			Dim strSig As String = ""
 			Dim strPatientName As String
 			Dim strSelect As String = ""
 			
-			'FIND MATCHING RX IN ACCESS .MDB
+			'FIND MATCHING RX IN THE RX DATA SET
 			strSelect = "rxNumber = " & nRxNumber
 			
 			'GET THOSE MATCHING
-			drXs = dsRXs.Tables("RXs").Select(strSelect)
+			drRXs = dsRXs.Tables("RXs").Select(strSelect)
 			
 			'TEST IF EXACTLY ONE WAS FOUND
-			If (drXs.Length = 1) Then
+			If (drRXs.Length = 1) Then
 				
 				'GET EXTRA FIELDS
-				drX = drXs(0)
-				strRefillDate = CStr(drX("rxLastRefill"))
-				nQTYLeft = CStr(drX("rxQTYLeft"))
-				nDoctor = CStr(drX("rxDoctor"))
-				nDrug = CStr(drX("rxDrug"))
-				sQFD = CStr(drX("rxSIG"))
+				drRX = drRXs(0)
+				strRefillDate = CStr(drRX("rxLastRefill"))
+				nQTYLeft = CStr(drRX("rxQTYLeft"))
+				nDoctor = CStr(drRX("rxDoctor"))
+				nDrug = CStr(drRX("rxDrug"))
+				strSig = CStr(drRX("rxSIG"))
 				
 			Else
 				
@@ -266,7 +266,7 @@ Public Class clsRefills
 			strDoctorName = clsDoctor.getDoctorName(nDoctor)
 			Dim strDrug() As String
 			strDrug = clsDrug.getDrugNameNDC(nDrug)
-			Dim nINSDelegate As Object = clsInsurance.getPatINS(nPatId)
+			Dim strPatInsID As String = clsInsurance.getPatINS(nPatId)
 			
 			'NOW CONSTRUCT THEIR STRINGS FOR THE RXINFO TABLE
 			strQuery = "INSERT INTO " & _
@@ -308,7 +308,7 @@ Public Class clsRefills
 					   nPatId & "," & _
 					   strDoctorName & "," & _
 					   "@MDID," & _
-					   nINSDelegate & "," & _
+					   strPatInsID & "," & _
 					   "@SIG," & _
 					   strDrug(0) & "," & _
 					   strDrug(1) & "," & _
@@ -326,7 +326,7 @@ Public Class clsRefills
 				.Parameters.Clear()
 				.Parameters.AddWithValue("@QtyRemain", nQTYLeft)
 				.Parameters.AddWithValue("@MDID", nDoctor)
-				.Parameters.AddWithValue("@SIG", sQFD)
+				.Parameters.AddWithValue("@SIG", strSig)
 				.Parameters.AddWithValue("@DrugID", nDrug)
 				nRows = .ExecuteNonQuery()
 				.Parameters.Clear()
