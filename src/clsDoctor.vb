@@ -212,7 +212,7 @@ Public Class clsDoctor
     Private Function addRecord(ByVal LineRecord As String) As Boolean
         Try
             ' Variables
-            Dim nAdded As Integer
+            Dim nAffected As Integer
             Dim MDID, UPIN, Rank As String
             Dim LastName, FirstName As String
             Dim Address, City, State As String
@@ -252,11 +252,11 @@ Public Class clsDoctor
                 .Connection = connectSQL()
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
-                nAdded = .ExecuteNonQuery()
+                nAffected = .ExecuteNonQuery()
             End With
 
             ' Check the result of the update.
-            If nAdded = 1 Then
+            If nAffected = 1 Then
                 addRecord = True
             End If
         Catch excError As Exception

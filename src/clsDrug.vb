@@ -214,7 +214,7 @@ Public Class clsDrug
     Private Function addRecord(ByVal LineRecord As String) As Boolean
         Try
             ' Variables
-            Dim nAdded As Integer
+            Dim nAffected As Integer
             Dim Drugid, PackageSize, Generic As String
             Dim Name, Dosage, Schedule As String
             Dim GCN, Strength, NDC As String
@@ -253,11 +253,11 @@ Public Class clsDrug
                 .Connection = connectSQL()
                 .CommandType = CommandType.Text
                 .CommandText = strSQL
-                nAdded = .ExecuteNonQuery()
+                nAffected = .ExecuteNonQuery()
             End With
 
             ' Check the result of the update.
-            If nAdded = 1 Then
+            If nAffected = 1 Then
                 addRecord = True
             End If
         Catch excError As Exception
