@@ -230,7 +230,7 @@ Public Class clsDoctor
             City = StringtoSQL(LineRecord.Substring(53, 16))
             ' Offset 69 is skipped between City and State, and offset 72 between State and ZIP.
             State = StringtoSQL(LineRecord.Substring(70, 2))
-            Zip = StringtoZip(LineRecord.Substring(73, 9))
+            ZIP = StringtoZip(LineRecord.Substring(73, 9))
             Fax = StringtoSQL(LineRecord.Substring(82, 9))
             Telephone = StringtoPhone(LineRecord.Substring(91, 12))
             ' A blank or non-numeric id becomes 0 rather than failing the record.
@@ -244,7 +244,7 @@ Public Class clsDoctor
             strSQL = "INSERT INTO [" & TABLE & "] (MDID,LastName,FirstName,AddressLine1,City," & _
                 "State,Zip,Telephone,Telephone2,FaxNumber,DEA,Comments) Values (" & MDID & _
                 "," & LastName & "," & FirstName & "," & Address & "," & City & "," & _
-                State & "," & ZIP & "," & Telephone & "," & Upin & "," & Rank & "," & _
+                State & "," & ZIP & "," & Telephone & "," & UPIN & "," & Rank & "," & _
                 Fax & "," & EIN & Taxonomy & ")"
 
             ' Execute the command to add the source record.
