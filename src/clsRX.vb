@@ -174,7 +174,7 @@ Public Class clsRX
             Dim anSIG(5) As Integer
             Dim strPS As String
             Dim strSig As String
-            Dim strSQL As String
+            Dim strSelect As String
             Dim nIndex As Integer
 
             ' Layout: patient 0-4, number 5-10, last refill 11-12, quantity left 13-23, doctor
@@ -197,11 +197,10 @@ Public Class clsRX
             For nIndex = 0 To 4
                 ' A key of zero means the slot holds no instruction.
                 If anSIG(nIndex) > 0 Then
-                    strSQL = ""
-                    strSQL = "sigPK = " & anSIG(nIndex).ToString
+                    strSelect = "sigPK = " & anSIG(nIndex).ToString
                     ' The filter reads like "sigPK = 40". The name "SIGS" finds the "SIGs" table
                     ' through the case-insensitive fallback of the table collection.
-                    drSigs = Me.dsSigs.Tables("SIGS").Select(strSQL)
+                    drSigs = Me.dsSigs.Tables("SIGS").Select(strSelect)
                     ' Only a single match supplies text. No match or several matches add nothing.
                     If drSigs.Length = 1 Then
                         drSig = drSigs(0)
