@@ -240,7 +240,6 @@ Public Class clsDrug
             AWP = StringtoNumber(LineRecord.Substring(67, 7), "5.2")
             Cost = StringtoNumber(LineRecord.Substring(74, 7), "5.2")
             Price = StringtoNumber(LineRecord.Substring(81, 7), "5.2")
-            strSQL = ""
 
             ' Build the SQL.
             strSQL = "INSERT INTO [" & TABLE & "] (DrugID, Name, Dosage,PackageSize," & _

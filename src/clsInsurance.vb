@@ -154,7 +154,6 @@ Public Class clsInsurance
         End Try
         If nAffected = 1 Then
             Return True
-        Else
         End If
     End Function
 
